@@ -686,7 +686,9 @@ Public Class clsPGConnection
                 PScript.Dispose()
             End If
 
-            PDataAdap.Dispose()
+            If Not PDataAdap Is Nothing Then
+                PDataAdap.Dispose()
+            End If
             DT = Nothing
         End Try
 
