@@ -17,10 +17,10 @@ Public Class clsPGConnectionTests
         Return dt.Rows.Add(name, qty)
     End Function
 
-    ' Inserts a row through the library and gives back its id.
-    Private Function Insert(ByVal pg As clsPGConnection, ByVal table As String, ByVal name As Object, ByVal qty As Object) As Integer
-        Return pg.ReturnData(pg.GenerateInsertQuery(Row(name, qty), table, "id"), GetType(Integer))
-    End Function
+    ' Inserts a row through the library.
+    Private Sub Insert(ByVal pg As clsPGConnection, ByVal table As String, ByVal name As Object, ByVal qty As Object)
+        pg.ExecuteQuery(pg.GenerateInsertQuery(Row(name, qty), table), pg.Conn)
+    End Sub
 
     Private Function Count(ByVal pg As clsPGConnection, ByVal table As String) As Long
         Return pg.GetSingleData("SELECT count(*) FROM " & table)
