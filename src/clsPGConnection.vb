@@ -132,7 +132,7 @@ Public Class clsPGConnection
                     .Connection = connection
                 End If
 
-                If bTransBegin Then objTransaction = Conn.BeginTransaction(IsolationLevel.ReadUncommitted)
+                If bTransBegin Then objTransaction = If(connection, Conn).BeginTransaction(IsolationLevel.ReadUncommitted)
                 .CommandTimeout = 0
                 .CommandType = CommandType.Text
                 .CommandText = sQuery
@@ -175,7 +175,7 @@ Public Class clsPGConnection
 
             cmd.CommandType = CommandType.Text
             cmd.CommandTimeout = 0
-            If bTransBegin Then ObjTransaction = Conn.BeginTransaction(IsolationLevel.ReadUncommitted)
+            If bTransBegin Then ObjTransaction = Connection.BeginTransaction(IsolationLevel.ReadUncommitted)
             cmd.Transaction = ObjTransaction
             cmd.ExecuteNonQuery()
 
@@ -233,7 +233,7 @@ Public Class clsPGConnection
                         If dc.AutoIncrement = False Then
 
                             If Not IsDBNull(dc.DefaultValue) Then
-                                sColumnValues += FormatDcValue(dc.DefaultValue, dc.DataType) & ","
+                                sColumnValues += FormatDcValue(dc.DefaultValue, dc.DataType, , dc) & ","
                                 sFieldNames = sFieldNames & dc.ColumnName & ","
                             End If
 
@@ -268,7 +268,7 @@ Public Class clsPGConnection
         Else
             sQuery += " Returning " & ReturnIdColName
         End If
-        AttachSeriesInInsertQuery(sQuery, dr, sTableName, iPadding)
+        AttachSeriesInInsertQuery(sQuery, dr, sTableName, iPadding, If(dr.Table.Columns.Contains("branchid") AndAlso Not IsDBNull(dr("branchid")), dr("branchid"), 1))
         SetNullColumn(sQuery)
         SetNullOnDate(sQuery)
 
@@ -333,7 +333,7 @@ Public Class clsPGConnection
         If Len(Trim(ConditionField)) > 0 Then
             Dim dcCond As DataColumn = dr.Table.Columns(ConditionField)
             If Not IsDBNull(dr(dcCond)) And dcCond IsNot Nothing Then
-                sFields += " WHERE " & ConditionField & "=" & FormatDcValue(dr(dcCond), dcCond.DataType)
+                sFields += " WHERE " & ConditionField & "=" & FormatDcValue(dr(dcCond), dcCond.DataType, , dcCond)
             End If
         End If
 
@@ -352,6 +352,7 @@ Public Class clsPGConnection
             Dim cb As PgSqlCommandBuilder
             cmd = New PgSqlCommand(sQuery, Conn)
             cmd.CommandTimeout = 0
+            cmd.Transaction = objTransaction
             If da Is Nothing Then
                 da1 = New PgSqlDataAdapter(cmd)
             Else
@@ -505,7 +506,7 @@ Public Class clsPGConnection
 
     End Sub
 
-    Public Function GetSingleData(ByVal sQuery As String, Optional ByVal objtransaction As PgSqlTransaction = Nothing, Optional ByVal bStartTrans As Boolean = False) As Object
+    Public Function GetSingleData(ByVal sQuery As String, Optional ByRef objtransaction As PgSqlTransaction = Nothing, Optional ByVal bStartTrans As Boolean = False) As Object
 
         Dim cmd As New PgSqlCommand
         With cmd
@@ -520,6 +521,7 @@ Public Class clsPGConnection
             .CommandType = CommandType.Text
             .CommandText = sQuery
             If bStartTrans Then objtransaction = Conn.BeginTransaction(IsolationLevel.ReadUncommitted)
+            .Transaction = objtransaction
             Dim obj As Object
             obj = .ExecuteScalar
             If objtransaction Is Nothing Then
@@ -587,7 +589,7 @@ Public Class clsPGConnection
         If Len(Trim(ConditionField)) > 0 Then
             Dim dcCond As DataColumn = dr.Table.Columns(ConditionField)
             If Not IsDBNull(dr(dcCond)) Then
-                sFields += " WHERE " & ConditionField & "=" & FormatDcValue(dr(dcCond), dcCond.DataType)
+                sFields += " WHERE " & ConditionField & "=" & FormatDcValue(dr(dcCond), dcCond.DataType, , dcCond)
             End If
         End If
         SetNullColumn(sFields)
@@ -604,7 +606,7 @@ Public Class clsPGConnection
                     Connection.Open()
                 End If
                 .CommandTimeout = 0
-                If bTransBegin Then ObjTransaction = Conn.BeginTransaction(IsolationLevel.ReadUncommitted)
+                If bTransBegin Then ObjTransaction = Connection.BeginTransaction(IsolationLevel.ReadUncommitted)
                 .Transaction = ObjTransaction
                 .ExecuteNonQuery()
 
@@ -622,7 +624,7 @@ Public Class clsPGConnection
 
 
         Catch ex As Exception
-
+            Throw ex
         Finally
 
         End Try
@@ -648,7 +650,7 @@ Public Class clsPGConnection
             End If
 
         Catch ex As Exception
-
+            Throw ex
         End Try
 
 
@@ -698,7 +700,7 @@ Public Class clsPGConnection
         Dim script As PgSqlScript = Nothing
         Try
 
-            If connection.State = ConnectionState.Closed Then connection.State = ConnectionState.Open
+            If connection.State = ConnectionState.Closed Then connection.Open()
 
             script = New PgSqlScript(squery, connection)
             script.CommandTimeout = 0

@@ -5,33 +5,23 @@ Namespace Devart.Data.PostgreSql
     Public Class PgSqlConnection
         Friend ReadOnly Inner As New NpgsqlConnection
 
-        Public Property ConnectionString As String
-            Get
-                Return Inner.ConnectionString
-            End Get
+        Public WriteOnly Property ConnectionString As String
             Set(value As String)
                 Inner.ConnectionString = value
             End Set
         End Property
 
         ' Seconds to wait while opening; 0 waits without limit.
-        Public Property ConnectionTimeout As Integer
-            Get
-                Return Inner.ConnectionTimeout
-            End Get
+        Public WriteOnly Property ConnectionTimeout As Integer
             Set(value As Integer)
                 Inner.ConnectionString = New NpgsqlConnectionStringBuilder(Inner.ConnectionString) With {.Timeout = value}.ConnectionString
             End Set
         End Property
 
-        ' Setting Open opens the connection, setting Closed closes it.
-        Public Property State As ConnectionState
+        Public ReadOnly Property State As ConnectionState
             Get
                 Return Inner.State
             End Get
-            Set(value As ConnectionState)
-                If value = ConnectionState.Open Then Open() Else Close()
-            End Set
         End Property
 
         Public Sub Open()
@@ -90,28 +80,19 @@ Namespace Devart.Data.PostgreSql
             End Set
         End Property
 
-        Public Property CommandType As CommandType
-            Get
-                Return Inner.CommandType
-            End Get
+        Public WriteOnly Property CommandType As CommandType
             Set(value As CommandType)
                 Inner.CommandType = value
             End Set
         End Property
 
-        Public Property CommandText As String
-            Get
-                Return Inner.CommandText
-            End Get
+        Public WriteOnly Property CommandText As String
             Set(value As String)
                 Inner.CommandText = value
             End Set
         End Property
 
-        Public Property CommandTimeout As Integer
-            Get
-                Return Inner.CommandTimeout
-            End Get
+        Public WriteOnly Property CommandTimeout As Integer
             Set(value As Integer)
                 Inner.CommandTimeout = value
             End Set

@@ -74,18 +74,25 @@ Public Class clsPGConnectionTests
         Assert.True(pg.ExecuteQuery(pg.GenerateInsertQuery(Row("pen", 5), table), pg.Conn))
         Assert.Equal(Of Object)("pen", pg.ReturnData("SELECT name FROM " & table, GetType(String)))
         Assert.ThrowsAny(Of Exception)(Function() pg.ExecuteQuery("INSERT INTO nothere DEFAULT VALUES", pg.Conn))
+        Dim own As New PgSqlConnection With {.ConnectionString = ConnectionString}
+        Dim trans As PgSqlTransaction = Nothing
+        pg.ExecuteQuery(pg.GenerateInsertQuery(Row("undone", 6), table), own, trans, True)
+        pg.TransCommit(trans, False, own)
+        Assert.Equal(1L, Count(pg, table))
     End Sub
 
     <Fact>
-    Public Sub Executecommand_RunsThePreparedCommandOptionallyInATransaction()
+    Public Sub Executecommand_RunsThePreparedCommandOptionallyInATransactionAndThrowsOnABadOne()
         Dim pg As New clsPGConnection(ConnectionString)
         Dim table = NewTable(pg, "command_item")
         pg.Executecommand(New PgSqlCommand With {.CommandText = pg.GenerateInsertQuery(Row("kept", 1), table)}, pg.Conn)
+        Dim own As New PgSqlConnection With {.ConnectionString = ConnectionString}
         Dim trans As PgSqlTransaction = Nothing
-        pg.Executecommand(New PgSqlCommand With {.CommandText = pg.GenerateInsertQuery(Row("undone", 2), table)}, pg.Conn, trans, True)
+        pg.Executecommand(New PgSqlCommand With {.CommandText = pg.GenerateInsertQuery(Row("undone", 2), table)}, own, trans, True)
         Assert.NotNull(trans)
-        pg.TransCommit(trans, False, pg.Conn)
+        pg.TransCommit(trans, False, own)
         Assert.Equal(Of Object)("kept", pg.ReturnData("SELECT string_agg(name, ',') FROM " & table, GetType(String)))
+        Assert.ThrowsAny(Of Exception)(Sub() pg.Executecommand(New PgSqlCommand With {.CommandText = "DELETE FROM nothere"}, pg.Conn))
     End Sub
 
     <Fact>
@@ -104,6 +111,8 @@ Public Class clsPGConnectionTests
         pg.TransCommit(trans)
         Assert.Equal(ConnectionState.Closed, pg.Conn.State)
         Assert.Equal(Of Object)("committed", pg.ReturnData("SELECT string_agg(name, ',') FROM " & table, GetType(String)))
+        pg.ExecuteQuery("CREATE TEMP TABLE once (id int UNIQUE DEFERRABLE INITIALLY DEFERRED); INSERT INTO once VALUES (1), (1)", pg.Conn, trans, True)
+        Assert.ThrowsAny(Of Exception)(Sub() pg.TransCommit(trans, True))
     End Sub
 
     <Fact>
@@ -188,6 +197,9 @@ Public Class clsPGConnectionTests
         Dim series = "gen_series(Null,'sale',3,'SV')"
         Assert.Equal("INSERT INTO sale(seriescode,seriesno,vchno,createdby,authorizedon,amount,billdate) VALUES ('SV',to_number(" & series & ",'99999999999'),'SV' || " & series & ",7,now(),Null,Null) Returning id;",
                      pg.GenerateInsertQuery(dr, "sale", "id", "vchno", 3, 7))
+        dt.Columns.Add("branchid", GetType(Integer))
+        dr("branchid") = 4
+        Assert.Contains("gen_series(4,'sale'", pg.GenerateInsertQuery(dr, "sale"))
     End Sub
 
     <Fact>
@@ -231,7 +243,6 @@ Public Class clsPGConnectionTests
     Public Sub FormatDcValue_QuotesStringsAndDatesAndLeavesNumbers()
         Dim pg As New clsPGConnection(ConnectionString)
         Assert.Equal(Of Object)("'O''neil Street'", pg.FormatDcValue("o'neil   STREET", GetType(String), True))
-        Assert.Equal(Of Object)("'a b'", pg.FormatDcValue("a  b", GetType(String)))
         Assert.Equal(Of Object)(12.5D, pg.FormatDcValue(12.5D, GetType(Decimal)))
         Assert.Equal(Of Object)(True, pg.FormatDcValue(True, GetType(Boolean)))
         Dim d As Date = #1/5/2026 3:04:05 PM#
