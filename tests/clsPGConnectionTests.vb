@@ -56,6 +56,12 @@ Public Class clsPGConnectionTests
         Assert.Equal(Of Object)(0, pg.ReturnData("SELECT qty FROM " & table & " WHERE false", GetType(Integer)))
         Assert.Equal(Of Object)(False, pg.ReturnData("SELECT active FROM " & table, GetType(Boolean)))
         Assert.ThrowsAny(Of Exception)(Function() pg.ReturnData("SELECT nothere FROM " & table, GetType(Integer)))
+        Dim own As New PgSqlConnection With {.ConnectionString = ConnectionString}
+        own.Open()
+        Dim trans As PgSqlTransaction = Nothing
+        pg.ReturnData(pg.GenerateInsertQuery(Row("undone", 1), table), GetType(Integer), trans, True, own)
+        pg.TransCommit(trans, False, own)
+        Assert.Equal(1L, Count(pg, table))
     End Sub
 
     <Fact>
