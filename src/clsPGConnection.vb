@@ -26,7 +26,6 @@ Public Class clsPGConnection
     End Sub
 
     Public Sub New(ByVal PGConn As PgSqlConnection)
-        Conn = New PgSqlConnection
         Conn = PGConn
     End Sub
 
