@@ -205,7 +205,7 @@ Public Class clsPGConnection
         Dim sQuery As String = "INSERT INTO " & sTableName & "("
 
         For Each dc As DataColumn In dr.Table.Columns
-            Select Case dc.ColumnName.ToString
+            Select Case dc.ColumnName
                 Case "seriesno"
                     sColumnValues = sColumnValues & "@@seriesno,"
                     sFieldNames = sFieldNames & dc.ColumnName & ","
@@ -414,7 +414,7 @@ Public Class clsPGConnection
             End If
 
         Catch ex As Exception
-            MsgBox(ex.Message.ToString, , "Connection DLL - Function ReturnDataTable()")
+            MsgBox(ex.Message, , "Connection DLL - Function ReturnDataTable()")
         Finally
             If M_formval <> "multimaster" Then
                 adp.Dispose()
@@ -573,7 +573,7 @@ Public Class clsPGConnection
             ElseIf Not IsDBNull(dr(dcCol)) Then
                 sFields += dcCol.ColumnName & "=" & FormatDcValue(dr(dcCol), dcCol.DataType, , dcCol) & ","
             Else
-                If (dcCol.ColumnName.ToString.Equals("seriescode") Or dcCol.ColumnName.ToString.Equals("seriesno") Or dcCol.ColumnName.ToString.Equals("createdby") Or dcCol.ColumnName.ToString.Equals("createdon")) Then
+                If (dcCol.ColumnName.Equals("seriescode") Or dcCol.ColumnName.Equals("seriesno") Or dcCol.ColumnName.Equals("createdby") Or dcCol.ColumnName.Equals("createdon")) Then
 
                 ElseIf dcCol.AllowDBNull Then
                     sFields += dcCol.ColumnName & "=Null,"
