@@ -473,35 +473,35 @@ Public Class clsPGConnection
 
     Public Sub AttachSeriesInInsertQuery(ByRef sQuery As String, ByVal dr As DataRow, ByVal tablename As String, Optional ByVal iPadding As Integer = Nothing, Optional ByVal _variBranchId As Integer = 1)
 
-        Dim sStr As String
+        Dim sGenSeries As String
         Dim SeriesNoStr As String = ""
 
         If dr.Table.Columns.Contains("branchid") Then
-            sStr = "gen_series(" & _variBranchId & ",'" & Replace(tablename, "'", "''") & "'," & IIf(iPadding = 0, 5, iPadding) & ",'"
+            sGenSeries = "gen_series(" & _variBranchId & ",'" & Replace(tablename, "'", "''") & "'," & IIf(iPadding = 0, 5, iPadding) & ",'"
         ElseIf tablename = "prod_bom" Then
-            sStr = "gen_series(" & dr.Item("itemid") & ",'" & Replace(tablename, "'", "''") & "'," & IIf(iPadding = 0, 5, iPadding) & ",'"
+            sGenSeries = "gen_series(" & dr.Item("itemid") & ",'" & Replace(tablename, "'", "''") & "'," & IIf(iPadding = 0, 5, iPadding) & ",'"
         Else
-            sStr = "gen_series(Null" & ",'" & Replace(tablename, "'", "''") & "'," & IIf(iPadding = 0, 5, iPadding) & ",'"
+            sGenSeries = "gen_series(Null" & ",'" & Replace(tablename, "'", "''") & "'," & IIf(iPadding = 0, 5, iPadding) & ",'"
         End If
 
         If dr.Table.Columns.Contains("seriesno") Then
             If dr.Table.Columns.Contains("seriescode") Then
                 If IsDBNull(dr("seriescode")) Then
                     SeriesNoStr = "''"
-                    sStr += "')"
+                    sGenSeries += "')"
                 Else
                     Dim sSeriesCode As String = Replace(Convert.ToString(dr("seriescode")), "'", "''")
                     SeriesNoStr = "'" & sSeriesCode & "'"
-                    sStr = sStr + sSeriesCode & "')"
+                    sGenSeries = sGenSeries + sSeriesCode & "')"
                 End If
             Else
                 SeriesNoStr = "''"
-                sStr += "')"
+                sGenSeries += "')"
             End If
         End If
 
-        sQuery = Replace(sQuery, "@@seriesno", "to_number(" & sStr & ",'99999999999')")
-        If tablename <> "stor_itemmaster" Then sQuery = Replace(sQuery, "@@vchcode", SeriesNoStr & " || " & sStr)
+        sQuery = Replace(sQuery, "@@seriesno", "to_number(" & sGenSeries & ",'99999999999')")
+        If tablename <> "stor_itemmaster" Then sQuery = Replace(sQuery, "@@vchcode", SeriesNoStr & " || " & sGenSeries)
 
     End Sub
 
@@ -663,14 +663,14 @@ Public Class clsPGConnection
             End If
 
             Dim arrQry() As String = Split(PStrQuery, QueryDelimiter, , CompareMethod.Text)
-            Dim arrLastIndex As Integer = arrQry.Length
-            If arrLastIndex = 2 Then
+            Dim iQueryCount As Integer = arrQry.Length
+            If iQueryCount = 2 Then
                 PScript = New PgSqlScript(arrQry(0), Conn)
                 PScript.CommandTimeout = 0
                 PScript.Execute()
             End If
 
-            PDataAdap = New PgSqlDataAdapter(arrQry(arrLastIndex - 1), Conn)
+            PDataAdap = New PgSqlDataAdapter(arrQry(iQueryCount - 1), Conn)
             PDataAdap.SelectCommand.CommandTimeout = 0
             DT = New DataTable
             PDataAdap.Fill(DT)
